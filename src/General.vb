@@ -105,6 +105,8 @@ Module General
             lvwServices.Clear() 'clear all records from listview
             ' This is 75 percent of the list width, so a 400-pixel list gives 300.
             sngColWidth = CSng(lvwServices.Width * 75 / 100) 'set the width of the first column
+            lvwServices.Columns.Add("Service", CInt(sngColWidth))
+            lvwServices.Columns.Add("Status")
 
             'set listviewdefaults
             lvwServices.View = Windows.Forms.View.Details
@@ -274,8 +276,8 @@ Module General
             'Register the Event Source
             If Not System.Diagnostics.EventLog.SourceExists(strSource) Then
                 ' Creating a source needs administrative rights. The source is registered in the
-                ' Application log.
-                System.Diagnostics.EventLog.CreateEventSource(strSource, "Application")
+                ' log named by strLogName.
+                System.Diagnostics.EventLog.CreateEventSource(strSource, strLogName)
             End If
 
             ' The source must be set before WriteEntry. The entry goes to the log that the source
