@@ -155,6 +155,7 @@ Module General
 
             If Not regkey Is Nothing Then
                 strRegValue = CType(regkey.GetValue(ValueName), String)
+                regkey.Close()
             End If
 
         Catch ex As Exception
@@ -198,11 +199,13 @@ Module General
             If regkey Is Nothing Then
                 ' CreateSubKey also creates any missing parent keys in the path.
                 regkey = regkey_parent.CreateSubKey(Key)
+                regkey.Close()
                 regkey = regkey_parent.OpenSubKey(Key, True)
             End If
 
             'write value
             regkey.SetValue(ValueName, RegValue)
+            regkey.Close()
 
         Catch ex As Exception
             blnErr = True
@@ -244,6 +247,7 @@ Module General
 
             'delete subkey and value if they exist
             If Not regkey Is Nothing Then
+                regkey.Close()
                 ' DeleteSubKey throws if the key still has child keys. The error is then reported
                 ' and the key is not recreated.
                 regkey_parent.DeleteSubKey(Key)
@@ -251,6 +255,7 @@ Module General
 
             ' The key is always recreated, so afterwards it exists and holds no values.
             regkey = regkey_parent.CreateSubKey(Key)
+            regkey.Close()
 
         Catch ex As Exception
             blnErr = True
