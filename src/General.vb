@@ -9,7 +9,6 @@ Module General
         Dim Counter As Integer
         Dim lvwitem As Windows.Forms.ListViewItem
         Dim svController() As System.ServiceProcess.ServiceController
-        Dim svcservices As New System.ServiceProcess.ServiceController
         Dim strErr As String
         Dim ex As Exception
 
@@ -40,7 +39,6 @@ Module General
 
         'set everything to nothing to free up memory
         lvwitem = Nothing
-        svcservices = Nothing
         svController = Nothing
 
     End Sub

@@ -17,9 +17,6 @@ End Enum
 Public Class ServiceController
     Private ReadOnly strName As String
 
-    Public Sub New()
-    End Sub
-
     Public Sub New(ByVal name As String)
         strName = name
     End Sub
