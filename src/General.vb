@@ -10,7 +10,6 @@ Module General
         Dim lvwitem As Windows.Forms.ListViewItem
         Dim svController() As System.ServiceProcess.ServiceController
         Dim strErr As String
-        Dim ex As Exception
 
         'try getting the list of services
         Try
@@ -30,7 +29,7 @@ Module General
                 lvwServices.Items.Add(lvwitem)
 
             Next
-        Catch ex
+        Catch ex As Exception
             ' Errors are only shown, not rethrown. Items added before the failure stay in the
             ' list.
             strErr = "An error occurred." & vbCrLf & "The system errormessage was: " & ex.Message
